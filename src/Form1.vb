@@ -147,7 +147,7 @@ Public Class Form1
     Private dSpawnCount As Integer
     Private dDecoyChance As Double
     Private hitTime As DateTime
-    Public scoresFile As String
+    Public Shared scoresFile As String
     Private timeActive As Boolean
     Private freezeActive As Boolean
     Private slowTimer As Integer
@@ -1369,7 +1369,7 @@ Public Class Form1
         System.IO.File.AppendAllText(scoresFile, $"{Date.Now:yyyy-MM-dd HH:mm:ss} | {points} points{Environment.NewLine}")
     End Sub
 
-    Public Function LoadTopScores(Optional maxCount As Integer = 10) As List(Of String)
+    Public Shared Function LoadTopScores(Optional maxCount As Integer = 10) As List(Of String)
         If Not System.IO.File.Exists(scoresFile) Then
             Return New List(Of String)()
         End If
