@@ -1019,10 +1019,9 @@ Public Class Form1
         Dim clickPoint As New PointF(e.X, e.Y)
         Dim hitAnything As Boolean = False
 
-        ' The list is walked backwards for two reasons. Later objects are painted on top, so the
-        ' topmost one under the cursor is tested first. RemoveAt(i) and the Add done by
-        ' SpawnRandomObject only touch index i and the end, so the indices still to be visited
-        ' stay unchanged.
+        ' The list is walked backwards because later objects are painted on top, so the topmost
+        ' one under the cursor is tested first. A destroyed saucer is removed by reference: the
+        ' chain explosion before it may already have shifted its index.
         For i As Integer = movingObjects.Count - 1 To 0 Step -1
             Dim obj = movingObjects(i)
             Dim dx = clickPoint.X - obj.Position.X
@@ -1126,7 +1125,7 @@ Public Class Form1
                             UnlockReward($"boss{bossKills}",
                             "BOSS DESTROYED!" & vbCrLf &
                             $"+{BossBonusPoints} pts  |  +1 Life  |  +10% Score Bonus")
-                            movingObjects.RemoveAt(i)
+                            movingObjects.Remove(obj)
                             SpawnRandomObject(True, currentLevel)
                             Exit For
                         End If
@@ -1270,7 +1269,7 @@ Public Class Form1
                         })
                     Next
 
-                    movingObjects.RemoveAt(i)
+                    movingObjects.Remove(obj)
                     SpawnRandomObject(True, currentLevel)
 
                 Else
@@ -1715,9 +1714,11 @@ Public Class Form1
             ' replacement never shifts an object this pass still has to test. Replacements land
             ' past the starting index, so this wave skips them, though a later wave can still
             ' reach them.
+            ' A saucer already at zero hit points, such as the one whose destruction set off the
+            ' blast, is not struck again.
             For i As Integer = movingObjects.Count - 1 To 0 Step -1
                 Dim other = movingObjects(i)
-                If explodedObjects.Contains(other) Then
+                If explodedObjects.Contains(other) OrElse other.HitPoints <= 0 Then
                     Continue For
                 End If
 
