@@ -826,86 +826,84 @@ Public Class Form1
                     SpawnBossMinions(obj)
                     obj.BossMinionTimer = BossMinionInterval
                 End If
-            Else
-                If obj.IsAlienCraft Then
-                    ' Saucers get a fresh random push each tick, BossDecoyChance (0.4) wide, so
-                    ' each component is within ±0.2. Decoys keep Accel at its initial (0, 0).
-                    obj.Accel = New PointF(CSng((rnd.NextDouble() - 0.5) * BossDecoyChance), CSng((rnd.NextDouble() - 0.5) * BossDecoyChance))
-                End If
-                obj.Velocity = New PointF(obj.Velocity.X + obj.Accel.X,
-                                  obj.Velocity.Y + obj.Accel.Y)
-                ' Friction 0.98 per tick leaves about 60% of a speed after one second (0.98^25 ≈
-                ' 0.60). Objects without acceleration therefore slow down over time.
-                obj.Velocity = New PointF(obj.Velocity.X * obj.Friction,
-                                  obj.Velocity.Y * obj.Friction)
-                Dim speed As Double = Math.Sqrt((obj.Velocity.X ^ 2) + (obj.Velocity.Y ^ 2))
+            ElseIf obj.IsAlienCraft Then
+                ' Saucers get a fresh random push each tick, BossDecoyChance (0.4) wide, so
+                ' each component is within ±0.2. Decoys keep Accel at its initial (0, 0).
+                obj.Accel = New PointF(CSng((rnd.NextDouble() - 0.5) * BossDecoyChance), CSng((rnd.NextDouble() - 0.5) * BossDecoyChance))
+            End If
+            obj.Velocity = New PointF(obj.Velocity.X + obj.Accel.X,
+                              obj.Velocity.Y + obj.Accel.Y)
+            ' Friction 0.98 per tick leaves about 60% of a speed after one second (0.98^25 ≈
+            ' 0.60). Objects without acceleration therefore slow down over time.
+            obj.Velocity = New PointF(obj.Velocity.X * obj.Friction,
+                              obj.Velocity.Y * obj.Friction)
+            Dim speed As Double = Math.Sqrt((obj.Velocity.X ^ 2) + (obj.Velocity.Y ^ 2))
 
-                ' Example: velocity (12, 9) has speed 15, over MaxSpeed 12, so it is scaled by 0.8
-                ' to (9.6, 7.2), keeping the direction.
-                If speed > obj.MaxSpeed Then
-                    Dim scale As Double = obj.MaxSpeed / speed
-                    obj.Velocity = New PointF(obj.Velocity.X * scale,
-                                      obj.Velocity.Y * scale)
-                End If
-                obj.Position = New PointF(obj.Position.X + obj.Velocity.X,
-                                  obj.Position.Y + obj.Velocity.Y)
-                ' Walls clamp the centre to one radius from each edge and reflect that velocity
-                ' component.
-                If obj.Position.X < obj.Radius Then
-                    obj.Position = New PointF(obj.Radius, obj.Position.Y)
-                    obj.Velocity = New PointF(-obj.Velocity.X, obj.Velocity.Y)
-                ElseIf obj.Position.X > playArea.Width - obj.Radius Then
-                    obj.Position = New PointF(playArea.Width - obj.Radius, obj.Position.Y)
-                    obj.Velocity = New PointF(-obj.Velocity.X, obj.Velocity.Y)
-                End If
-                If obj.Position.Y < obj.Radius Then
-                    obj.Position = New PointF(obj.Position.X, obj.Radius)
-                    obj.Velocity = New PointF(obj.Velocity.X, -obj.Velocity.Y)
-                ElseIf obj.Position.Y > playArea.Height - obj.Radius Then
-                    obj.Position = New PointF(obj.Position.X, playArea.Height - obj.Radius)
-                    obj.Velocity = New PointF(obj.Velocity.X, -obj.Velocity.Y)
-                End If
+            ' Example: velocity (12, 9) has speed 15, over MaxSpeed 12, so it is scaled by 0.8
+            ' to (9.6, 7.2), keeping the direction.
+            If speed > obj.MaxSpeed Then
+                Dim scale As Double = obj.MaxSpeed / speed
+                obj.Velocity = New PointF(obj.Velocity.X * scale,
+                                  obj.Velocity.Y * scale)
+            End If
+            obj.Position = New PointF(obj.Position.X + obj.Velocity.X,
+                              obj.Position.Y + obj.Velocity.Y)
+            ' Walls clamp the centre to one radius from each edge and reflect that velocity
+            ' component.
+            If obj.Position.X < obj.Radius Then
+                obj.Position = New PointF(obj.Radius, obj.Position.Y)
+                obj.Velocity = New PointF(-obj.Velocity.X, obj.Velocity.Y)
+            ElseIf obj.Position.X > playArea.Width - obj.Radius Then
+                obj.Position = New PointF(playArea.Width - obj.Radius, obj.Position.Y)
+                obj.Velocity = New PointF(-obj.Velocity.X, obj.Velocity.Y)
+            End If
+            If obj.Position.Y < obj.Radius Then
+                obj.Position = New PointF(obj.Position.X, obj.Radius)
+                obj.Velocity = New PointF(obj.Velocity.X, -obj.Velocity.Y)
+            ElseIf obj.Position.Y > playArea.Height - obj.Radius Then
+                obj.Position = New PointF(obj.Position.X, playArea.Height - obj.Radius)
+                obj.Velocity = New PointF(obj.Velocity.X, -obj.Velocity.Y)
+            End If
 
-                For Each obs In obstacles
-                    Dim r = obj.Radius
-                    Dim rect = obs.Rect
+            For Each obs In obstacles
+                Dim r = obj.Radius
+                Dim rect = obs.Rect
 
-                    If obj.Position.X + r > rect.Left AndAlso obj.Position.X - r < rect.Right AndAlso
-                            obj.Position.Y + r > rect.Top AndAlso obj.Position.Y - r < rect.Bottom Then
-                        Dim overlapLeft As Single = obj.Position.X + r - rect.Left
-                        Dim overlapRight As Single = rect.Right - (obj.Position.X - r)
-                        Dim overlapTop As Single = obj.Position.Y + r - rect.Top
-                        Dim overlapBottom As Single = rect.Bottom - (obj.Position.Y - r)
-                        Dim minOverlap As Single = Math.Min(Math.Min(overlapLeft, overlapRight),
-                                                        Math.Min(overlapTop, overlapBottom))
+                If obj.Position.X + r > rect.Left AndAlso obj.Position.X - r < rect.Right AndAlso
+                        obj.Position.Y + r > rect.Top AndAlso obj.Position.Y - r < rect.Bottom Then
+                    Dim overlapLeft As Single = obj.Position.X + r - rect.Left
+                    Dim overlapRight As Single = rect.Right - (obj.Position.X - r)
+                    Dim overlapTop As Single = obj.Position.Y + r - rect.Top
+                    Dim overlapBottom As Single = rect.Bottom - (obj.Position.Y - r)
+                    Dim minOverlap As Single = Math.Min(Math.Min(overlapLeft, overlapRight),
+                                                    Math.Min(overlapTop, overlapBottom))
 
-                        ' The object is pushed out along the axis with the smallest overlap, 0.01
-                        ' px past the edge so the next tick does not detect the same contact. The
-                        ' matching velocity component is pointed away from the obstacle, then a 5%
-                        ' damping is applied.
-                        If minOverlap = overlapLeft Then
-                            obj.Position = New PointF(obj.Position.X - overlapLeft - 0.01F, obj.Position.Y)
-                            obj.Velocity = New PointF(-Math.Abs(obj.Velocity.X), obj.Velocity.Y)
-                        ElseIf minOverlap = overlapRight Then
-                            obj.Position = New PointF(obj.Position.X + overlapRight + 0.01F, obj.Position.Y)
-                            obj.Velocity = New PointF(Math.Abs(obj.Velocity.X), obj.Velocity.Y)
-                        ElseIf minOverlap = overlapTop Then
-                            obj.Position = New PointF(obj.Position.X, obj.Position.Y - overlapTop - 0.01F)
-                            obj.Velocity = New PointF(obj.Velocity.X, -Math.Abs(obj.Velocity.Y))
-                        Else
-                            obj.Position = New PointF(obj.Position.X, obj.Position.Y + overlapBottom + 0.01F)
-                            obj.Velocity = New PointF(obj.Velocity.X, Math.Abs(obj.Velocity.Y))
-                        End If
-                        obj.Velocity = New PointF(obj.Velocity.X * 0.95F, obj.Velocity.Y * 0.95F)
+                    ' The object is pushed out along the axis with the smallest overlap, 0.01
+                    ' px past the edge so the next tick does not detect the same contact. The
+                    ' matching velocity component is pointed away from the obstacle, then a 5%
+                    ' damping is applied.
+                    If minOverlap = overlapLeft Then
+                        obj.Position = New PointF(obj.Position.X - overlapLeft - 0.01F, obj.Position.Y)
+                        obj.Velocity = New PointF(-Math.Abs(obj.Velocity.X), obj.Velocity.Y)
+                    ElseIf minOverlap = overlapRight Then
+                        obj.Position = New PointF(obj.Position.X + overlapRight + 0.01F, obj.Position.Y)
+                        obj.Velocity = New PointF(Math.Abs(obj.Velocity.X), obj.Velocity.Y)
+                    ElseIf minOverlap = overlapTop Then
+                        obj.Position = New PointF(obj.Position.X, obj.Position.Y - overlapTop - 0.01F)
+                        obj.Velocity = New PointF(obj.Velocity.X, -Math.Abs(obj.Velocity.Y))
+                    Else
+                        obj.Position = New PointF(obj.Position.X, obj.Position.Y + overlapBottom + 0.01F)
+                        obj.Velocity = New PointF(obj.Velocity.X, Math.Abs(obj.Velocity.Y))
                     End If
-                Next
+                    obj.Velocity = New PointF(obj.Velocity.X * 0.95F, obj.Velocity.Y * 0.95F)
+                End If
+            Next
 
-                If obj.Type = UFOType.Boss AndAlso obj.IsCharging Then
-                    obj.BossAttackTimer -= 1
-                    If obj.BossAttackTimer <= 0 Then
-                        obj.IsCharging = False
-                        obj.Velocity = New PointF(obj.Velocity.X * 0.3F, obj.Velocity.Y * 0.3F)
-                    End If
+            If obj.Type = UFOType.Boss AndAlso obj.IsCharging Then
+                obj.BossAttackTimer -= 1
+                If obj.BossAttackTimer <= 0 Then
+                    obj.IsCharging = False
+                    obj.Velocity = New PointF(obj.Velocity.X * 0.3F, obj.Velocity.Y * 0.3F)
                 End If
             End If
         Next
