@@ -20,7 +20,9 @@ Friend Class Game
 
     ''' <summary>
     ''' Starts a game, answering its help box. Unless told to keep them, the files an earlier
-    ''' test left beside the runner (scores, save game, savedgames) are removed first.
+    ''' test left beside the runner (scores, save game, savedgames) are removed first. What
+    ''' the game spawns from then on appears in the play area's bottom-right corner, away from
+    ''' the objects a test places.
     ''' </summary>
     Public Sub New(Optional keepFiles As Boolean = False)
         If Not keepFiles Then
@@ -32,6 +34,7 @@ Friend Class Game
         Assert.Equal({"How to Play"}, Answering(Sub() built = New Form1(), OK))
         Form = built
         StopClocks()
+        SetField("rnd", New CornerRandom())
     End Sub
 
     Public Sub New(running As Form1)
@@ -44,8 +47,9 @@ Friend Class Game
 
     ''' <summary>
     ''' Runs the action while a timer answers, in order, the modal boxes that it opens; each
-    ''' answer is posted to the box's own loop. Fails unless every answer was used; returns
-    ''' the boxes' captions, in order.
+    ''' answer is posted to the box's own loop. A box beyond them, or one that its answer does
+    ''' not fit, is closed, so that a wrong box fails the test rather than hanging it. Fails
+    ''' unless every answer was used; returns the boxes' captions, in order.
     ''' </summary>
     Public Shared Function Answering(action As Action, ParamArray replies As Action(Of Form)()) As List(Of String)
         Dim boxes As New List(Of String)
@@ -55,11 +59,17 @@ Friend Class Game
         AddHandler timer.Tick,
             Sub()
                 Dim box = Application.OpenForms.Cast(Of Form)().LastOrDefault(Function(f) f.Modal AndAlso Not answered.Contains(f))
-                If box Is Nothing OrElse pending.Count = 0 Then Return
+                If box Is Nothing Then Return
                 answered.Add(box)
                 boxes.Add(box.Text)
-                Dim reply = pending.Dequeue()
-                box.BeginInvoke(Sub() reply(box))
+                Dim reply = If(pending.Count > 0, pending.Dequeue(), Sub(unexpected As Form) unexpected.Close())
+                box.BeginInvoke(Sub()
+                                    Try
+                                        reply(box)
+                                    Catch
+                                        box.Close()
+                                    End Try
+                                End Sub)
             End Sub
         timer.Start()
         Try
@@ -132,7 +142,7 @@ Friend Class Game
         Press(Form, text)
     End Sub
 
-    Public Shared Function FindButton(owner As Control, text As String) As Button
+    Private Shared Function FindButton(owner As Control, text As String) As Button
         For Each child As Control In owner.Controls
             If TypeOf child Is Button AndAlso child.Text = text Then Return CType(child, Button)
             Dim inner = FindButton(child, text)
@@ -141,10 +151,13 @@ Friend Class Game
         Return Nothing
     End Function
 
-    ''' <summary>The lines a High Scores box lists.</summary>
-    Public Shared Function Listed(box As Form) As List(Of String)
-        Dim list = CType(box.GetType().GetField("lst", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(box), ListBox)
-        Return list.Items.Cast(Of String)().ToList()
+    ''' <summary>An answer to a High Scores box: keeps the lines it lists, then closes it.</summary>
+    Public Shared Function ListInto(lines As List(Of String)) As Action(Of Form)
+        Return Sub(box)
+                   Dim list = CType(box.GetType().GetField("lst", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(box), ListBox)
+                   lines.AddRange(list.Items.Cast(Of String)())
+                   box.Close()
+               End Sub
     End Function
 
     ''' <summary>Levels the clock down to the next level and presses Space on its screen.</summary>
@@ -173,6 +186,14 @@ Friend Class Game
         Objects.Add(obj)
         Return obj
     End Function
+
+    ''' <summary>Draws every whole number at the top of its range.</summary>
+    Private Class CornerRandom
+        Inherits Random
+        Public Overrides Function [Next](minValue As Integer, maxValue As Integer) As Integer
+            Return maxValue - 1
+        End Function
+    End Class
 
     Public Sub Dispose() Implements IDisposable.Dispose
         If Not Form.IsDisposed Then
