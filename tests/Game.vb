@@ -82,7 +82,7 @@ Friend Class Game
     End Function
 
     Public Function Field(Of T)(name As String) As T
-        Return CType(GetType(Form1).GetField(name, BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance Or BindingFlags.Static).GetValue(Form), T)
+        Return CType(GetType(Form1).GetField(name, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(Form), T)
     End Function
 
     Public Sub SetField(name As String, value As Object)
@@ -105,9 +105,15 @@ Friend Class Game
         End Get
     End Property
 
+    ''' <summary>The game's 40 ms and level timers, as they are now.</summary>
+    Public ReadOnly Property Clocks As Timer()
+        Get
+            Return {Field(Of Timer)("tmrMini"), Field(Of Timer)("tmrLevel")}
+        End Get
+    End Property
+
     Public Sub StopClocks()
-        Field(Of Timer)("tmrMini").Stop()
-        Field(Of Timer)("tmrLevel").Stop()
+        Array.ForEach(Clocks, Sub(clock) clock.Stop())
     End Sub
 
     ''' <summary>The 40 ms tick, as its timer raises it.</summary>

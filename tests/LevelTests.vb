@@ -3,7 +3,7 @@ Public Class LevelTests
     <Fact>
     Public Sub LevelClockEndsTheLevelAndSpaceStartsTheNext()
         Using game As New Game()
-            Dim clocks = {game.Field(Of Timer)("tmrMini"), game.Field(Of Timer)("tmrLevel")}
+            Dim clocks = game.Clocks
             Array.ForEach(clocks, Sub(clock) clock.Start())
             game.SetField("currentTime", 2)
             game.LevelTick()

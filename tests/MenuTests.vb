@@ -11,7 +11,7 @@ Public Class MenuTests
             game.Objects.Clear()
             Dim saucer = game.Saucer(100, 100)
             Dim speed = saucer.Velocity
-            Dim clocks = {game.Field(Of Timer)("tmrMini"), game.Field(Of Timer)("tmrLevel")}
+            Dim clocks = game.Clocks
             Array.ForEach(clocks, Sub(clock) clock.Start())
 
             game.Press("Pause")
