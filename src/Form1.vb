@@ -240,6 +240,9 @@ Public Class Form1
             .Padding = New Padding(20)
         }
         Me.Controls.Add(pnlContent)
+        ' Docking runs from the back of the z-order, so the Fill panel goes in front and takes
+        ' only the space the title leaves.
+        pnlContent.BringToFront()
         Me.ResumeLayout()
     End Sub
 

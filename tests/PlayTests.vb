@@ -211,6 +211,9 @@ Public Class PlayTests
             game.Shoot(game.Saucer(100, 100))
             Assert.True(banner.Visible)
             Assert.Equal("Sharpshooter: 25 Hits!", banner.Text)
+            ' On screen, the banner lies below the title, not under it.
+            Dim title = game.Form.Controls.OfType(Of Label)().Single()
+            Assert.True(banner.RectangleToScreen(banner.ClientRectangle).Top >= title.RectangleToScreen(title.ClientRectangle).Bottom)
 
             game.SetField("totalPoints", 5000)
             game.Shoot(game.Saucer(100, 100))
