@@ -286,6 +286,7 @@ Public Class Form1
         bossKills = 0
         permanentPointMultiplier = 1.0
         waitingForSpace = False
+        soundEnabled = False
         Me.SuspendLayout()
         Dim pnlPlayPanel As New Panel() With {.Dock = DockStyle.Fill}
         pnlContent.Controls.Add(pnlPlayPanel)

@@ -133,6 +133,16 @@ Public Class MenuTests
             Assert.True(plays(levelUp))
             game.Press("Sound Off")
             Assert.False(plays(levelUp))
+
+            ' After Restart the button still tells whether a hit plays, and one click turns it on.
+            game.Press("Sound On")
+            Game.Answering(Sub() game.Press("Restart"), Game.OK)
+            game.StopClocks()
+            game.Objects.Clear()
+            Assert.Equal("Sound On", game.Field(Of Button)("btnMute").Text)
+            Assert.False(plays(miss))
+            game.Press("Sound On")
+            Assert.True(plays(miss))
         End Using
     End Sub
 
