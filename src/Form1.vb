@@ -1073,6 +1073,53 @@ Public Class Form1
                 End If
 
                 If obj.IsAlienCraft Then
+                    If obj.HasShield AndAlso obj.ShieldHP > 0 AndAlso obj.ShieldActive Then
+                        ' Atan2 works on screen coordinates, where y grows downward, so the angle
+                        ' grows clockwise from the positive x-axis. That is the same convention
+                        ' DrawArc uses for ShieldAngle, so the click angle and the drawn arc line
+                        ' up without conversion.
+                        Dim angleFromCenter As Double = Math.Atan2(dy, dx) * 180 / Math.PI
+                        If angleFromCenter < 0 Then angleFromCenter += 360
+                        Dim shieldStart As Single = obj.ShieldAngle
+                        Dim shieldEnd As Single = (obj.ShieldAngle + obj.ShieldArcSize) Mod 360
+                        Dim inShieldArc As Boolean
+
+                        ' When the arc crosses 0°, the end is smaller than the start and the test
+                        ' becomes an OR. Example: ShieldAngle 300 and ShieldArcSize 110 give an
+                        ' end of 50. Clicks at 330° or 20° hit the shield; a click at 120° does
+                        ' not.
+                        If shieldStart < shieldEnd Then
+                            inShieldArc = (angleFromCenter >= shieldStart AndAlso angleFromCenter <= shieldEnd)
+                        Else
+                            inShieldArc = (angleFromCenter >= shieldStart OrElse angleFromCenter <= shieldEnd)
+                        End If
+
+                        If inShieldArc Then
+                            obj.ShieldHP -= 1
+                            PlayMissSound()
+
+                            hitEffects.Add(New HitEffect With {
+                                .Position = obj.Position,
+                                .Radius = obj.Radius + 6,
+                                .MaxRadius = obj.Radius + 30,
+                                .Life = 12,
+                                .Type = 1
+                            })
+
+                            If obj.ShieldHP <= 0 Then
+                                obj.HasShield = False
+                                hitEffects.Add(New HitEffect With {
+                                    .Position = obj.Position,
+                                    .Radius = obj.Radius,
+                                    .MaxRadius = obj.Radius + 45,
+                                    .Life = 18,
+                                    .Type = 0
+                                })
+                            End If
+                            Exit For
+                        End If
+                    End If
+
                     miniHits += 1
                     PlayHitSound()
 
@@ -1145,53 +1192,6 @@ Public Class Form1
                         obj.Velocity = New PointF(obj.Velocity.X * 1.3F,
                                                 obj.Velocity.Y * 1.3F)
                         Exit For
-                    End If
-
-                    If obj.HasShield AndAlso obj.ShieldHP > 0 AndAlso obj.ShieldActive Then
-                        ' Atan2 works on screen coordinates, where y grows downward, so the angle
-                        ' grows clockwise from the positive x-axis. That is the same convention
-                        ' DrawArc uses for ShieldAngle, so the click angle and the drawn arc line
-                        ' up without conversion.
-                        Dim angleFromCenter As Double = Math.Atan2(dy, dx) * 180 / Math.PI
-                        If angleFromCenter < 0 Then angleFromCenter += 360
-                        Dim shieldStart As Single = obj.ShieldAngle
-                        Dim shieldEnd As Single = (obj.ShieldAngle + obj.ShieldArcSize) Mod 360
-                        Dim inShieldArc As Boolean
-
-                        ' When the arc crosses 0°, the end is smaller than the start and the test
-                        ' becomes an OR. Example: ShieldAngle 300 and ShieldArcSize 110 give an
-                        ' end of 50. Clicks at 330° or 20° hit the shield; a click at 120° does
-                        ' not.
-                        If shieldStart < shieldEnd Then
-                            inShieldArc = (angleFromCenter >= shieldStart AndAlso angleFromCenter <= shieldEnd)
-                        Else
-                            inShieldArc = (angleFromCenter >= shieldStart OrElse angleFromCenter <= shieldEnd)
-                        End If
-
-                        If inShieldArc Then
-                            obj.ShieldHP -= 1
-                            PlayMissSound()
-
-                            hitEffects.Add(New HitEffect With {
-                                .Position = obj.Position,
-                                .Radius = obj.Radius + 6,
-                                .MaxRadius = obj.Radius + 30,
-                                .Life = 12,
-                                .Type = 1
-                            })
-
-                            If obj.ShieldHP <= 0 Then
-                                obj.HasShield = False
-                                hitEffects.Add(New HitEffect With {
-                                    .Position = obj.Position,
-                                    .Radius = obj.Radius,
-                                    .MaxRadius = obj.Radius + 45,
-                                    .Life = 18,
-                                    .Type = 0
-                                })
-                            End If
-                            Exit For
-                        End If
                     End If
 
                     ' pointsUFO 100 at multiplier 1.2 gives 120.

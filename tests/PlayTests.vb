@@ -49,6 +49,8 @@ Public Class PlayTests
             For Each angle In {330.0, 20.0}
                 game.ClickAt(100 + CSng(Math.Cos(angle * Math.PI / 180) * 15), 100 + CSng(Math.Sin(angle * Math.PI / 180) * 15))
                 Assert.Equal(0, game.Field(Of Integer)("totalPoints"))
+                Assert.Equal(0, game.Field(Of Integer)("miniHits"))
+                Assert.Equal(1, shielded.HitPoints)
                 Assert.Contains(shielded, game.Objects)
             Next
             Assert.Equal(0, shielded.ShieldHP)
