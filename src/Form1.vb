@@ -913,13 +913,14 @@ Public Class Form1
         Next
 
         ' Restores the velocities saved when the slow began, replacing whatever the objects were
-        ' doing at that moment.
+        ' doing at that moment. Objects spawned since then have no snapshot and keep their own.
         If timeActive Then
             slowTimer -= 1
             If slowTimer <= 0 Then
                 timeActive = False
 
                 For Each obj In movingObjects
+                    If obj.StoredSlowVelocity.IsEmpty Then Continue For
                     obj.Velocity = obj.StoredSlowVelocity
                 Next
             End If
@@ -931,6 +932,7 @@ Public Class Form1
                 freezeActive = False
 
                 For Each obj In movingObjects
+                    If Not obj.IsFrozen Then Continue For
                     obj.IsFrozen = False
                     obj.Velocity = obj.StoredFreezeVelocity
                 Next

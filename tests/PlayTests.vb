@@ -111,7 +111,8 @@ Public Class PlayTests
                 game.Shoot(orb)
                 ' Consumed and replaced by a decoy, without a hit or a miss.
                 Assert.DoesNotContain(orb, game.Objects)
-                Assert.False(game.Objects.Last().IsAlienCraft)
+                Dim replacement = game.Objects.Last()
+                Assert.False(replacement.IsAlienCraft)
                 Assert.Equal(0, game.Field(Of Integer)("miniHits") + game.Field(Of Integer)("miniMisses"))
                 Select Case power
                     Case Form1.SpecialPower.SlowTime
@@ -119,6 +120,8 @@ Public Class PlayTests
                         game.Tick(125)
                         Assert.False(game.Field(Of Boolean)("timeActive"))
                         Assert.Equal(speed, saucer.Velocity)
+                        ' The decoy came after the slow began, and keeps moving when it ends.
+                        Assert.NotEqual(PointF.Empty, replacement.Velocity)
                     Case Form1.SpecialPower.BonusPoints
                         Assert.Equal(300, game.Field(Of Integer)("totalPoints"))
                     Case Form1.SpecialPower.FreezeUFOs
@@ -129,6 +132,7 @@ Public Class PlayTests
                         game.Tick()
                         Assert.False(saucer.IsFrozen)
                         Assert.Equal(speed, saucer.Velocity)
+                        Assert.NotEqual(PointF.Empty, replacement.Velocity)
                 End Select
             Next
         End Using
