@@ -22,10 +22,8 @@ Public Class HighScoresForm
         ' File.Delete does not fail when the file is already absent, so resetting twice is
         ' harmless.
         System.IO.File.Delete(Form1.scoresFile)
-        Me.Close()
         Dim topScores As List(Of String) = Form1.LoadTopScores(10)
-        Dim scoresForm As New HighScoresForm(topScores)
-        scoresForm.ShowDialog()
-        Form1.LoadTopScores(10)
+        lst.Items.Clear()
+        lst.Items.AddRange(topScores.ToArray())
     End Sub
 End Class

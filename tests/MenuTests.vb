@@ -93,9 +93,13 @@ Public Class MenuTests
             ' Points 37, 74, 11, 48, 85, 22, 59, 96, 33, 70, 7 and 44: the ten highest, in order.
             Assert.Equal({7, 4, 1, 9, 6, 3, 11, 0, 8, 5}.Select(Function(i) lines(i)), listed)
 
+            ' Reset empties the list in the box it was pressed in.
             Dim boxes = Game.Answering(Sub() game.Press("View High Scores"),
-                                       Sub(box) Game.Press(box, "Reset"), Game.ListInto(afterReset))
-            Assert.Equal({"High Scores", "High Scores"}, boxes)
+                                       Sub(box)
+                                           Game.Press(box, "Reset")
+                                           Game.ListInto(afterReset)(box)
+                                       End Sub)
+            Assert.Equal({"High Scores"}, boxes)
             Assert.False(File.Exists(Scores))
             Assert.Empty(afterReset)
             Assert.Single(Application.OpenForms.OfType(Of Form1)())
