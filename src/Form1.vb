@@ -575,6 +575,8 @@ Public Class Form1
             e.Graphics.FillRectangle(obstacleBrush, obs.Rect)
             e.Graphics.DrawRectangle(obstaclePen, Rectangle.Round(obs.Rect))
         Next
+        obstacleBrush.Dispose()
+        obstaclePen.Dispose()
 
         For Each obj In movingObjects
 
@@ -1511,9 +1513,11 @@ Public Class Form1
         tmrMini.Dispose()
         RemoveHandler tmrLevel.Tick, AddressOf LevelTimerTick
         tmrLevel.Dispose()
-        ' Removes the old play panel and level-up overlay; InitializeMiniGame and
-        ' CreateLevelUpOverlay add fresh ones.
-        pnlContent.Controls.Clear()
+        ' Disposes the old play panel and level-up overlay, which also takes them out of
+        ' pnlContent; InitializeMiniGame and CreateLevelUpOverlay add fresh ones.
+        While pnlContent.Controls.Count > 0
+            pnlContent.Controls(0).Dispose()
+        End While
         InitializeMiniGame()
     End Sub
 
