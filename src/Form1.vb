@@ -299,7 +299,7 @@ Public Class Form1
         pnlPlayPanel.Controls.Add(playArea)
         stars.Clear()
 
-        For start = 1 To 120
+        For i = 1 To 120
             stars.Add(New Star With {
             .X = rnd.Next(0, playArea.Width),
             .Y = rnd.Next(0, playArea.Height),
@@ -454,7 +454,7 @@ Public Class Form1
         ' Every fifth level (5, 10, 15, ...) adds a boss.
         Dim isBossLevel = (level Mod BossLevelInterval = 0)
         If isBossLevel Then ufoCount = Math.Max(0, ufoCount - 1)
-        For start = 1 To ufoCount
+        For i = 1 To ufoCount
             SpawnRandomObject(True, level)
         Next
         Dim decoyCount = desiredObjects - ufoCount
@@ -666,8 +666,8 @@ Public Class Form1
                             ' 4 hit points draw 270°.
                             Dim shieldRatio As Single = obj.ShieldHP / Math.Max(1, obj.MaxShieldHP)
 
-                            Using dpen3 As New Pen(Color.FromArgb(180, Color.Aqua), 2)
-                                g.DrawArc(dpen3, posX - r - 10, posY - r - 10 + obj.BounceOffset, (r + 10) * 2, (r + 10) * 2, -90, 360 * shieldRatio)
+                            Using healthPen As New Pen(Color.FromArgb(180, Color.Aqua), 2)
+                                g.DrawArc(healthPen, posX - r - 10, posY - r - 10 + obj.BounceOffset, (r + 10) * 2, (r + 10) * 2, -90, 360 * shieldRatio)
                             End Using
                         End If
 
@@ -681,8 +681,8 @@ Public Class Form1
                             Using shieldPen As New Pen(Color.Cyan, 4)
                                 shieldPen.StartCap = Drawing2D.LineCap.Round
                                 shieldPen.EndCap = Drawing2D.LineCap.Round
-                                Dim r1 As RectangleF = New RectangleF(posX - r - 6, posY - r - 6 + obj.BounceOffset, (r + 6) * 2, (r + 6) * 2)
-                                g.DrawArc(shieldPen, r1, obj.ShieldAngle, obj.ShieldArcSize)
+                                Dim arcRect As New RectangleF(posX - r - 6, posY - r - 6 + obj.BounceOffset, (r + 6) * 2, (r + 6) * 2)
+                                g.DrawArc(shieldPen, arcRect, obj.ShieldAngle, obj.ShieldArcSize)
                                 Dim gapStart As Single = (obj.ShieldAngle + obj.ShieldArcSize) Mod 360
                                 Dim gapAngle As Single = 360 - obj.ShieldArcSize
 
@@ -1325,8 +1325,8 @@ Public Class Form1
         MessageBoxIcon.Information
     )
         Dim topScores = LoadTopScores(10)
-        Dim scorFrm As New HighScoresForm(topScores)
-        scorFrm.ShowDialog()
+        Dim scoreForm As New HighScoresForm(topScores)
+        scoreForm.ShowDialog()
     End Sub
 
     Private Sub ViewHighScores(sender As Object, e As EventArgs)
@@ -1383,7 +1383,7 @@ Public Class Form1
         ' Lines are ranked by the number after the first '|', with the word "points" removed.
         ' Lines without '|', or with a value that does not parse, rank as 0. OrderByDescending is
         ' stable, so equal scores keep file order, and the raw lines are returned.
-        Dim sortwin = allScores.OrderByDescending(Function(line)
+        Return allScores.OrderByDescending(Function(line)
                                                       Dim parts = line.Split("|"c)
                                                       If parts.Length < 2 Then Return 0
                                                       Dim pointsPart = parts(1).Replace("points", "").Trim()
@@ -1391,7 +1391,6 @@ Public Class Form1
                                                       Integer.TryParse(pointsPart, pointsVal)
                                                       Return pointsVal
                                                   End Function).Take(maxCount).ToList()
-        Return sortwin
     End Function
 
     Private Sub LoseLife()
@@ -1640,12 +1639,12 @@ Public Class Form1
         boss.RotationAngle += 0.8F
         If boss.RotationAngle >= 360 Then boss.RotationAngle = 0
         Dim radians As Double = boss.RotationAngle * Math.PI / 180
-        Dim orbitRadius As Single = 0.6F
+        Dim orbitPush As Single = 0.6F
         ' Adds a 0.6 push in a direction that turns 0.8° per tick, plus a pull toward the centre
         ' of 0.0005 per pixel of distance. At 200 px off-centre the pull adds 0.1 per tick.
         boss.Velocity = New PointF(
-        boss.Velocity.X + Math.Cos(radians) * orbitRadius,
-        boss.Velocity.Y + Math.Sin(radians) * orbitRadius)
+        boss.Velocity.X + Math.Cos(radians) * orbitPush,
+        boss.Velocity.Y + Math.Sin(radians) * orbitPush)
         Dim distX = centerX - boss.Position.X
         Dim distY = centerY - boss.Position.Y
         boss.Velocity = New PointF(
@@ -1656,22 +1655,22 @@ Public Class Form1
     Private Sub SpawnBossMinions(boss As MovingObject)
 
         For i As Integer = 1 To 3
-            ' About 60% of minions have spawnDecoy True and become 1-HP SmallFast alien craft
+            ' About 60% of minions have isUFO True and become 1-HP SmallFast alien craft
             ' moving at up to 1.6 × dUfoSpeed. The rest are non-alien and cost a life when
             ' clicked. Offsets run from −80 to 79 px around the boss, so a minion can start
             ' outside the play area; the wall step pulls it back in on its first move.
-            Dim spawnDecoy As Boolean = (rnd.NextDouble() > 0.4)
+            Dim isUFO As Boolean = (rnd.NextDouble() > 0.4)
 
             Dim minion As New MovingObject With {
             .Position = New PointF(
                 boss.Position.X + rnd.Next(-80, 80),
                 boss.Position.Y + rnd.Next(-80, 80)
             ),
-            .IsAlienCraft = spawnDecoy,
+            .IsAlienCraft = isUFO,
             .SpawnTime = DateTime.Now
         }
 
-            If spawnDecoy Then
+            If isUFO Then
                 minion.Type = UFOType.SmallFast
                 minion.Radius = 18
                 minion.HitPoints = 1
