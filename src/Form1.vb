@@ -125,7 +125,7 @@ Public Class Form1
     Private btnMute As Button
     Private btnStop As Button
     Private btnPause As Button
-    Private rbSave As CheckBox
+    Private chkAutoSave As CheckBox
     Private hitEffects As New List(Of HitEffect)
     Private movingObjects As New List(Of MovingObject)
     Private isPaused As Boolean
@@ -148,7 +148,7 @@ Public Class Form1
     Private dDecoyChance As Double
     Private hitTime As DateTime
     Public Shared scoresFile As String
-    Private timeActive As Boolean
+    Private slowActive As Boolean
     Private freezeActive As Boolean
     Private slowTimer As Integer
     Private freezeTimer As Integer
@@ -275,7 +275,7 @@ Public Class Form1
         dDecoyChance = bDecoyChance
         hitTime = DateTime.MinValue
         isPaused = False
-        timeActive = False
+        slowActive = False
         freezeActive = False
         slowTimer = 0
         freezeTimer = 0
@@ -383,13 +383,13 @@ Public Class Form1
         btnMute = New Button() With {.Text = "Sound On", .Width = 100, .Height = 30, .Left = btnHighScores.Left + btnHighScores.Width + 20, .Top = 15}
         pnlMenu.Controls.Add(btnMute)
         AddHandler btnMute.Click, AddressOf MuteSound
-        rbSave = New CheckBox With {
+        chkAutoSave = New CheckBox With {
             .Text = "Auto Save Game",
             .Left = btnMute.Left + btnMute.Width + 20,
             .Top = 17,
             .Width = 150
         }
-        pnlMenu.Controls.Add(rbSave)
+        pnlMenu.Controls.Add(chkAutoSave)
 
         ' currentLevel was just set to 1 above, so the help box appears on every start and
         ' restart. Show makes the form visible behind it while still inside construction.
@@ -916,10 +916,10 @@ Public Class Form1
 
         ' Restores the velocities saved when the slow began, replacing whatever the objects were
         ' doing at that moment. Objects spawned since then have no snapshot and keep their own.
-        If timeActive Then
+        If slowActive Then
             slowTimer -= 1
             If slowTimer <= 0 Then
-                timeActive = False
+                slowActive = False
 
                 For Each obj In movingObjects
                     If obj.StoredSlowVelocity.IsEmpty Then Continue For
@@ -1043,7 +1043,7 @@ Public Class Form1
                 If obj.IsSpecial Then
                     Select Case obj.SpecialType
                         Case SpecialPower.SlowTime
-                            timeActive = True
+                            slowActive = True
                             slowTimer = 125
 
                             ' Each object's velocity is saved before being cut to 30%. The tick
@@ -1312,7 +1312,7 @@ Public Class Form1
         isPaused = True
         ' The save runs before SaveScore and the result boxes, while the final state is still
         ' untouched.
-        If rbSave.Checked Then SaveGame()
+        If chkAutoSave.Checked Then SaveGame()
         SaveScore(totalPoints)
         MessageBox.Show(
         "Game ended." & vbCrLf &
@@ -1500,7 +1500,7 @@ Public Class Form1
     Private Sub RestartMiniGame(sender As Object, e As EventArgs)
         ' The save runs before the timers and controls are torn down, while the old run's values
         ' are still in place.
-        If rbSave.Checked Then SaveGame()
+        If chkAutoSave.Checked Then SaveGame()
         btnStop.Enabled = True
         btnPause.Enabled = True
         tmrMini.Stop()
@@ -1693,7 +1693,7 @@ Public Class Form1
     ''' saved here no longer changes during the save.
     ''' </summary>
     Private Sub Form1_FormClosing(sender As Object, e As FormClosingEventArgs) Handles MyBase.FormClosing
-        If rbSave.Checked Then
+        If chkAutoSave.Checked Then
             SaveGame()
         End If
     End Sub

@@ -51,7 +51,7 @@ Public Class MenuTests
             game.SetField("miniHits", 7)
             game.SetField("miniMisses", 2)
             game.SetField("remainingLives", 3)
-            game.Field(Of CheckBox)("rbSave").Checked = True
+            game.Field(Of CheckBox)("chkAutoSave").Checked = True
             Dim oldArea = game.PlayArea
 
             Assert.Equal({"How to Play"}, Game.Answering(Sub() game.Press("Restart"), Game.OK))
@@ -74,7 +74,7 @@ Public Class MenuTests
             Assert.True(game.Form.Visible)
             Assert.True(clock.Enabled)
 
-            game.Field(Of CheckBox)("rbSave").Checked = True
+            game.Field(Of CheckBox)("chkAutoSave").Checked = True
             game.SetField("totalPoints", 77)
             Assert.Equal({"Quit"}, Game.Answering(Sub() game.Press("Quit"), Game.Yes))
             Assert.True(game.Form.IsDisposed)
@@ -154,7 +154,7 @@ Public Class MenuTests
     Public Sub AutoSaveKeepsTheRunForTheNextStart()
         Dim saved = "4|1234|3|17|9|2|1|1.5"
         Using game As New Game()
-            game.Field(Of CheckBox)("rbSave").Checked = True
+            game.Field(Of CheckBox)("chkAutoSave").Checked = True
             For Each pair In {("currentLevel", 4), ("totalPoints", 1234), ("remainingLives", 3), ("currentTime", 17), ("miniHits", 9), ("miniMisses", 2), ("bossKills", 1)}
                 game.SetField(pair.Item1, pair.Item2)
             Next

@@ -118,7 +118,7 @@ Public Class PlayTests
                     Case Form1.SpecialPower.SlowTime
                         Assert.Equal(New PointF(speed.X * 0.3F, speed.Y * 0.3F), saucer.Velocity)
                         game.Tick(125)
-                        Assert.False(game.Field(Of Boolean)("timeActive"))
+                        Assert.False(game.Field(Of Boolean)("slowActive"))
                         Assert.Equal(speed, saucer.Velocity)
                         ' The decoy came after the slow began, and keeps moving when it ends.
                         Assert.NotEqual(PointF.Empty, replacement.Velocity)
