@@ -28,7 +28,7 @@ Public Class Form1
         Public Property BossCooldown As Integer = 0
         Public Property BossAttackTimer As Integer = 0
         Public Property IsCharging As Boolean = False
-        Public Property BossMinionTimer As Integer = 160
+        Public Property BossMinionTimer As Integer = BossMinionInterval
         Public Property Accel As PointF = New PointF(0, 0)
         Public Property MaxSpeed As Single = 12
         Public Property Friction As Single = 0.98
@@ -309,7 +309,7 @@ Public Class Form1
         Next
 
         obstacles.Clear()
-        obstacles.Add(New Obstacle() With {.Rect = New RectangleF(200, 150, ChainExplosionRadius, 40)})
+        obstacles.Add(New Obstacle() With {.Rect = New RectangleF(200, 150, 120, 40)})
         obstacles.Add(New Obstacle() With {.Rect = New RectangleF(500, 300, 160, 45)})
         obstacles.Add(New Obstacle() With {.Rect = New RectangleF(300, 430, 180, 35)})
         lblScore = New Label() With {
@@ -445,9 +445,9 @@ Public Class Form1
         Dim decoyFactorPerLevel = 0.03
         ' Each level above 1 lowers the decoy share by 0.03, never below 0.15.
         Dim currentDecoyChance = Math.Max(0.15, dDecoyChance - (((level - 1) * decoyFactorPerLevel)))
-        Dim ufoRatio = BossDecoyChance
-        ' ufoRatio uses BossDecoyChance (0.4) as the minimum share of saucers. At least one saucer
-        ' is always requested before the boss-level reduction.
+        Dim ufoRatio = 0.4
+        ' ufoRatio is the minimum share of saucers. At least one saucer is always requested before
+        ' the boss-level reduction.
         Dim minUFOs = Math.Max(1, CInt(Math.Ceiling(desiredObjects * ufoRatio)))
         Dim maxUFOsByDecoy = CInt(Math.Round(desiredObjects * (1 - currentDecoyChance)))
         Dim ufoCount = Math.Min(desiredObjects, Math.Max(minUFOs, maxUFOsByDecoy))
@@ -833,9 +833,9 @@ Public Class Form1
                     obj.BossMinionTimer = BossMinionInterval
                 End If
             ElseIf obj.IsAlienCraft Then
-                ' Saucers get a fresh random push each tick, BossDecoyChance (0.4) wide, so
+                ' Saucers get a fresh random push each tick, 0.4 wide, so
                 ' each component is within ±0.2. Decoys keep Accel at its initial (0, 0).
-                obj.Accel = New PointF(CSng((rnd.NextDouble() - 0.5) * BossDecoyChance), CSng((rnd.NextDouble() - 0.5) * BossDecoyChance))
+                obj.Accel = New PointF(CSng((rnd.NextDouble() - 0.5) * 0.4), CSng((rnd.NextDouble() - 0.5) * 0.4))
             End If
             obj.Velocity = New PointF(obj.Velocity.X + obj.Accel.X,
                               obj.Velocity.Y + obj.Accel.Y)
@@ -1555,8 +1555,8 @@ Public Class Form1
         .IsAlienCraft = True,
         .Type = UFOType.Boss,
         .Radius = 60,
-        .HitPoints = BossBaseHP + (level \ 5) * 5,
-        .MaxHitPoints = BossBaseHP + (level \ 5) * 5,
+        .HitPoints = BossBaseHP + (level \ BossLevelInterval) * 5,
+        .MaxHitPoints = BossBaseHP + (level \ BossLevelInterval) * 5,
         .SpeedMultiplier = 0.35F,
         .SpawnTime = DateTime.Now
     }
@@ -1654,12 +1654,12 @@ Public Class Form1
 
     Private Sub SpawnBossMinions(boss As MovingObject)
 
-        For i As Integer = 1 To 3
+        For i As Integer = 1 To BossMinionCount
             ' About 60% of minions have isUFO True and become 1-HP SmallFast alien craft
             ' moving at up to 1.6 × dUfoSpeed. The rest are non-alien and cost a life when
             ' clicked. Offsets run from −80 to 79 px around the boss, so a minion can start
             ' outside the play area; the wall step pulls it back in on its first move.
-            Dim isUFO As Boolean = (rnd.NextDouble() > 0.4)
+            Dim isUFO As Boolean = (rnd.NextDouble() > BossDecoyChance)
 
             Dim minion As New MovingObject With {
             .Position = New PointF(
