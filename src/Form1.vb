@@ -253,12 +253,10 @@ Public Class Form1
         pointsUFO = 100
         bonusPoints = 50
         fastPoints = 150
-        baseSpeed = 4
         ' Starting values are random per run: baseSpeed in [2, 10) and bSpawnCount 5 to 14.
         ' dUfoSpeed, dSpawnCount and dDecoyChance below are the copies that AdjustDifficulty and
         ' LoseLife change during play.
         baseSpeed = VBMath.Rnd() * 8 + 2
-        bSpawnCount = 5
         bSpawnCount = rnd.Next(5, 15)
         bDecoyChance = 0.5
         gameTime = 30
